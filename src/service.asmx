@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="service.asmx.vb" Class="Service" %>
