@@ -45,8 +45,8 @@ Public Class GeoPoint
         GRS80.e = Math.Sqrt(0.00669438) ' 1 st eccentric
         GRS80.b = 6356752.314 ' m
 
-        ' Set before the Select so every path keeps it. It is only read when H is formed from
-        ' ellipsoidal height.
+        ' Set before the Select so every path keeps it. It is only read where H and the ellipsoidal
+        ' height are formed from each other.
         EGSA87.XYH.N = N
 
         ' Each step reads the fields the previous step wrote. Reordering them feeds zeros forward.
@@ -77,6 +77,7 @@ Public Class GeoPoint
                 EGSA87.XYH.H = z
 
                 EGSA87_xy_2_fl()
+                EGSA87.fl.h = EGSA87.XYH.H - EGSA87.XYH.N
                 EGSA87_fl_2_XYZ()
                 EGSA87_XYZ2WGS84_XYZ()
                 WGS84_XYZ_2_fl()
@@ -255,7 +256,7 @@ Public Class GeoPoint
 
         EGSA87.XYH.Y = k0 * M + k0 * pN * t * Math.Pow(Math.Cos(ff * pi / 180), 2) / 2 * Math.Pow(A1, 2)
         EGSA87.XYH.Y = EGSA87.XYH.Y + k0 * pN * t * Math.Pow(Math.Cos(ff * pi / 180), 4) / 24 * (5 - Math.Pow(t, 2) + 9 * Math.Pow(v, 2) + 4 * Math.Pow(v, 4)) * Math.Pow(A1, 4)
-        EGSA87.XYH.Y = EGSA87.XYH.Y + k0 * t * Math.Pow(Math.Cos(ff * pi / 180), 6) / 720 * (61 - 58 * Math.Pow(t, 2)) * Math.Pow(A1, 6)
+        EGSA87.XYH.Y = EGSA87.XYH.Y + k0 * pN * t * Math.Pow(Math.Cos(ff * pi / 180), 6) / 720 * (61 - 58 * Math.Pow(t, 2)) * Math.Pow(A1, 6)
 
         ' H is the ellipsoidal height plus the N value supplied by the caller.
         EGSA87.XYH.H = EGSA87.fl.h + EGSA87.XYH.N
@@ -355,9 +356,9 @@ Public Class GeoPoint
 
         P0 = 1 + (3 * Math.Pow(stath2, 2) / 4) + (45 * Math.Pow(stath2, 4) / 64) + (175 * Math.Pow(stath2, 6) / 256) + (11025 * Math.Pow(stath2, 8) / 16384)
         P2 = (3 * Math.Pow(stath2, 2) / 8) + (15 * Math.Pow(stath2, 4) / 32) + (525 * Math.Pow(stath2, 6) / 1024) + (2205 * Math.Pow(stath2, 8) / 4096)
-        P4 = (15 * Math.Pow(stath2, 4) / 256) + (105 * Math.Pow(stath2, 6) / 1024) + (2205 * Math.Pow(stath2, 8) / 8820)
+        P4 = (15 * Math.Pow(stath2, 4) / 256) + (105 * Math.Pow(stath2, 6) / 1024) + (2205 * Math.Pow(stath2, 8) / 16384)
         P6 = (35 * Math.Pow(stath2, 6) / 3072) + (315 * Math.Pow(stath2, 8) / 12288)
-        P8 = (315 * Math.Pow(stath2, 8) / 130784)
+        P8 = (315 * Math.Pow(stath2, 8) / 131072)
 
         ' a(1 - e^2) is the factor common to every term.
         rtr = stath1 * (1 - Math.Pow(stath2, 2))

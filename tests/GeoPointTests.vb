@@ -24,9 +24,11 @@ Public Class GeoPointTests
 
     <Fact>
     Public Sub InversePathReturnsTheLatitudeAndLongitudeThatMadeTheGrid()
-        Dim p As New GeoPoint("EGSA87_XYH", GridX, GridY, 0, 0)
+        ' H 99.358 less N 30 is the EGSA87 ellipsoidal height that WGS84 height 100 has here.
+        Dim p As New GeoPoint("EGSA87_XYH", GridX, GridY, 99.358, 30)
         Assert.Equal(37.97, p.WGS84.fl.f, 0.000001)
         Assert.Equal(23.7, p.WGS84.fl.l, 0.000001)
+        Assert.Equal(100, p.WGS84.fl.h, 0.001)
     End Sub
 
     <Fact>
