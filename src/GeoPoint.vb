@@ -77,7 +77,6 @@ Public Class GeoPoint
                 EGSA87.XYH.H = z
 
                 EGSA87_xy_2_fl()
-                EGSA87.fl.h = EGSA87.XYH.H - EGSA87.XYH.N
                 EGSA87_fl_2_XYZ()
                 EGSA87_XYZ2WGS84_XYZ()
                 WGS84_XYZ_2_fl()
@@ -325,6 +324,8 @@ Public Class GeoPoint
         EGSA87.fl.l = EGSA87.fl.l + 1 / (120 * Math.Pow(k0, 5) * Math.Pow(N, 5) * Math.Cos(B0 * pi / 180)) * (5 + 6 * Math.Pow(v, 2) + 28 * Math.Pow(tanB, 2) + 8 * Math.Pow(tanB, 2) * Math.Pow(v, 2) + 24 * Math.Pow(tanB, 4) _
                      - 3 * Math.Pow(v, 4) - 4 * Math.Pow(v, 6) + 4 * Math.Pow(tanB, 2) * Math.Pow(v, 4) + 24 * Math.Pow(tanB, 2) * Math.Pow(v, 6)) * Math.Pow(x, 5) * 180 / pi
 
+        ' The ellipsoidal height is H less the N value supplied by the caller.
+        EGSA87.fl.h = EGSA87.XYH.H - EGSA87.XYH.N
 
     End Sub
 
