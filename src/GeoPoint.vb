@@ -348,21 +348,17 @@ Public Class GeoPoint
     ''' Meridian arc length in metres from the equator to latitude f, as a series in e; M(0) = 0.
     ''' </summary>
     Private Function Mikos_M(ByVal f As Double) As Double
-        Dim stath1, stath2 As Double
         Dim rtr, mikos_K, P0, P2, P4, P6, P8, B0 As Double
 
 
-        stath2 = GRS80.e '[2= ekkentrothta]
-        stath1 = GRS80.a '[1= imikh aksonas]
-
-        P0 = 1 + (3 * Math.Pow(stath2, 2) / 4) + (45 * Math.Pow(stath2, 4) / 64) + (175 * Math.Pow(stath2, 6) / 256) + (11025 * Math.Pow(stath2, 8) / 16384)
-        P2 = (3 * Math.Pow(stath2, 2) / 8) + (15 * Math.Pow(stath2, 4) / 32) + (525 * Math.Pow(stath2, 6) / 1024) + (2205 * Math.Pow(stath2, 8) / 4096)
-        P4 = (15 * Math.Pow(stath2, 4) / 256) + (105 * Math.Pow(stath2, 6) / 1024) + (2205 * Math.Pow(stath2, 8) / 16384)
-        P6 = (35 * Math.Pow(stath2, 6) / 3072) + (315 * Math.Pow(stath2, 8) / 12288)
-        P8 = (315 * Math.Pow(stath2, 8) / 131072)
+        P0 = 1 + (3 * Math.Pow(GRS80.e, 2) / 4) + (45 * Math.Pow(GRS80.e, 4) / 64) + (175 * Math.Pow(GRS80.e, 6) / 256) + (11025 * Math.Pow(GRS80.e, 8) / 16384)
+        P2 = (3 * Math.Pow(GRS80.e, 2) / 8) + (15 * Math.Pow(GRS80.e, 4) / 32) + (525 * Math.Pow(GRS80.e, 6) / 1024) + (2205 * Math.Pow(GRS80.e, 8) / 4096)
+        P4 = (15 * Math.Pow(GRS80.e, 4) / 256) + (105 * Math.Pow(GRS80.e, 6) / 1024) + (2205 * Math.Pow(GRS80.e, 8) / 16384)
+        P6 = (35 * Math.Pow(GRS80.e, 6) / 3072) + (315 * Math.Pow(GRS80.e, 8) / 12288)
+        P8 = (315 * Math.Pow(GRS80.e, 8) / 131072)
 
         ' a(1 - e^2) is the factor common to every term.
-        rtr = stath1 * (1 - Math.Pow(stath2, 2))
+        rtr = GRS80.a * (1 - Math.Pow(GRS80.e, 2))
 
         mikos_K = rtr * (P0 * f * pi / 180 - P2 * Math.Sin(2 * f * pi / 180) + P4 _
         * Math.Sin(4 * f * pi / 180) - P6 * Math.Sin(6 * f * pi / 180) + P8 _
