@@ -348,7 +348,7 @@ Public Class GeoPoint
     ''' Meridian arc length in metres from the equator to latitude f, as a series in e; M(0) = 0.
     ''' </summary>
     Private Function Mikos_M(ByVal f As Double) As Double
-        Dim rtr, mikos_K, P0, P2, P4, P6, P8, B0 As Double
+        Dim rtr, mikos_K, P0, P2, P4, P6, P8 As Double
 
 
         P0 = 1 + (3 * Math.Pow(GRS80.e, 2) / 4) + (45 * Math.Pow(GRS80.e, 4) / 64) + (175 * Math.Pow(GRS80.e, 6) / 256) + (11025 * Math.Pow(GRS80.e, 8) / 16384)
@@ -364,9 +364,7 @@ Public Class GeoPoint
         * Math.Sin(4 * f * pi / 180) - P6 * Math.Sin(6 * f * pi / 180) + P8 _
         * Math.Sin(8 * f * pi / 180))
 
-        B0 = (mikos_K)
-
-        Return B0
+        Return mikos_K
     End Function
 
     ''' <summary>
